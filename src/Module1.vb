@@ -35,7 +35,7 @@ Module Module1
             Try
 
                 Dim StrFilezip As String = ""
-                Dim StrReader As New StreamReader(filezip, System.Text.Encoding.Default)
+                Dim StrReader As New StreamReader(filezip, System.Text.Encoding.GetEncoding(28591))
                 StrFilezip = StrReader.ReadToEnd
                 StrReader.Close()
 
@@ -67,7 +67,7 @@ Module Module1
                 SB.Append(StrFilezip & ControlChars.CrLf)
                 SB.Append(str + "--")
 
-                Dim PostData As Byte() = System.Text.Encoding.Default.GetBytes(SB.ToString)
+                Dim PostData As Byte() = System.Text.Encoding.GetEncoding(28591).GetBytes(SB.ToString)
 
                 Req.ContentLength = PostData.Length
 
