@@ -111,7 +111,7 @@ Module Module1
 
     Private Sub lg(ByVal text As String)
         Try
-            Dim fs As Stream = File.Open("sendZip.txt", FileMode.CreateNew)
+            Dim fs As Stream = File.Open("sendZip.txt", FileMode.Create)
             Dim s As New StreamWriter(fs, System.Text.Encoding.Default)
             s.WriteLine(text)
             s.Close()

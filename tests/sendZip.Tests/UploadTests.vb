@@ -25,8 +25,8 @@ Public Class UploadTests
         Return p
     End Function
 
-    Private Shared Function Upload(proxyPort As Integer, zip As String, password As String) As String
-        Dim dir = Directory.CreateTempSubdirectory().FullName
+    Private Shared Function Upload(proxyPort As Integer, zip As String, password As String, Optional dir As String = Nothing) As String
+        If dir Is Nothing Then dir = Directory.CreateTempSubdirectory().FullName
         HelpTests.RunSendZip(dir, "http://127.0.0.1:" & proxyPort, zip, "karel", password)
         Return File.ReadAllText(Path.Combine(dir, "sendZip.txt")).Trim()
     End Function
@@ -61,11 +61,12 @@ Public Class UploadTests
         Dim port = FreePort()
         Dim stub = StartStub(port, dir)
         Try
-            Assert.Equal("0", Upload(port, zip, "spatne"))
+            Assert.Equal("1", Upload(port, zip, "tajne", dir))
+            Assert.Equal("0", Upload(port, zip, "spatne", dir))
         Finally
             stub.Kill()
         End Try
-        Assert.Equal("2", Upload(FreePort(), zip, "tajne"))
+        Assert.Equal("2", Upload(FreePort(), zip, "tajne", dir))
     End Sub
 
 End Class
