@@ -3,7 +3,7 @@ Imports System.IO
 Module Module1
 
     Sub Main()
-        console.title = "Odesílání souboru zip"
+        Console.Title = "Odesílání souboru zip"
         Dim s As Boolean = True
         Dim strUser As String = ""
         Dim strPasswd As String = ""
