@@ -14,9 +14,9 @@ Module Module1
 
         numArg = prikazy.Length
         If numArg = 4 Then
-            filezip = prikazy(1).ToString
-            strUser = prikazy(2).ToString
-            strPasswd = prikazy(3).ToString
+            filezip = prikazy(1)
+            strUser = prikazy(2)
+            strPasswd = prikazy(3)
         Else
             s = False
         End If
