@@ -57,12 +57,12 @@ Module Module1
                 Dim SB As New StringBuilder
 
                 SB.Append(str + ControlChars.CrLf)
-                SB.Append("Content-Disposition: form-data; name=" & Chr(34) & "action" & Chr(34) & ControlChars.CrLf + ControlChars.CrLf + "upload_cars" + ControlChars.CrLf + str + ControlChars.CrLf)
-                SB.Append("Content-Disposition: form-data; name=" & Chr(34) & "upload" & Chr(34) & ControlChars.CrLf + ControlChars.CrLf + "1" + ControlChars.CrLf + str + ControlChars.CrLf)
-                SB.Append("Content-Disposition: form-data; name=" & Chr(34) & "up_user" & Chr(34) & ControlChars.CrLf + ControlChars.CrLf + strUser + ControlChars.CrLf + str + ControlChars.CrLf)
-                SB.Append("Content-Disposition: form-data; name=" & Chr(34) & "up_passwd" & Chr(34) & ControlChars.CrLf + ControlChars.CrLf + strPasswd + ControlChars.CrLf + str + ControlChars.CrLf)
-                SB.Append("Content-Disposition: form-data; name=" & Chr(34) & "delete_way" & Chr(34) & ControlChars.CrLf + ControlChars.CrLf + "0" + ControlChars.CrLf + str + ControlChars.CrLf)
-                SB.Append("Content-Disposition: form-data; name=" & Chr(34) & "xfile" & Chr(34) & "; filename=" & Chr(34) & filezip & Chr(34) & ControlChars.CrLf)
+                SB.Append("Content-Disposition: form-data; name=" & ControlChars.Quote & "action" & ControlChars.Quote & ControlChars.CrLf + ControlChars.CrLf + "upload_cars" + ControlChars.CrLf + str + ControlChars.CrLf)
+                SB.Append("Content-Disposition: form-data; name=" & ControlChars.Quote & "upload" & ControlChars.Quote & ControlChars.CrLf + ControlChars.CrLf + "1" + ControlChars.CrLf + str + ControlChars.CrLf)
+                SB.Append("Content-Disposition: form-data; name=" & ControlChars.Quote & "up_user" & ControlChars.Quote & ControlChars.CrLf + ControlChars.CrLf + strUser + ControlChars.CrLf + str + ControlChars.CrLf)
+                SB.Append("Content-Disposition: form-data; name=" & ControlChars.Quote & "up_passwd" & ControlChars.Quote & ControlChars.CrLf + ControlChars.CrLf + strPasswd + ControlChars.CrLf + str + ControlChars.CrLf)
+                SB.Append("Content-Disposition: form-data; name=" & ControlChars.Quote & "delete_way" & ControlChars.Quote & ControlChars.CrLf + ControlChars.CrLf + "0" + ControlChars.CrLf + str + ControlChars.CrLf)
+                SB.Append("Content-Disposition: form-data; name=" & ControlChars.Quote & "xfile" & ControlChars.Quote & "; filename=" & ControlChars.Quote & filezip & ControlChars.Quote & ControlChars.CrLf)
                 SB.Append("Content-Type: application/x-zip-compressed" & ControlChars.CrLf + ControlChars.CrLf)
                 SB.Append(StrFilezip & ControlChars.CrLf)
                 SB.Append(str + "--")
